@@ -399,21 +399,21 @@ Public Class RospriteDecoder
 						End If
 					Case 4
 						If xInFile < width Then
-							bmp.SetPixel(xInFile, y, palette((s0 >> 4) And 15))
-							xInFile += 1
-						End If
-						If xInFile < width Then
 							bmp.SetPixel(xInFile, y, palette(s0 And 15))
 							xInFile += 1
 						End If
+						If xInFile < width Then
+							bmp.SetPixel(xInFile, y, palette((s0 >> 4) And 15))
+							xInFile += 1
+						End If
 					Case 2
-						For shift As Integer = 6 To 0 Step -2
+						For shift As Integer = 0 To 6 Step 2
 							If xInFile >= width Then Exit For
 							bmp.SetPixel(xInFile, y, palette((s0 >> shift) And 3))
 							xInFile += 1
 						Next
 					Case 1
-						For shift As Integer = 7 To 0 Step -1
+						For shift As Integer = 0 To 7
 							If xInFile >= width Then Exit For
 							bmp.SetPixel(xInFile, y, palette((s0 >> shift) And 1))
 							xInFile += 1
@@ -457,9 +457,9 @@ Public Class RospriteDecoder
 	End Sub
 
 	Private Function Bgr555ToRgb(color16 As UInt16) As Color
-		Dim B As Byte = (color16 And 31) * 255 \ 31
+		Dim R As Byte = (color16 And 31) * 255 \ 31
 		Dim G As Byte = ((color16 >> 5) And 31) * 255 \ 31
-		Dim R As Byte = ((color16 >> 10) And 31) * 255 \ 31
+		Dim B As Byte = ((color16 >> 10) And 31) * 255 \ 31
 		Return Color.FromArgb(255, R, G, B)
 	End Function
 
@@ -502,7 +502,7 @@ Public Class RospriteDecoder
 				Dim pixelNumInWord As Integer = x Mod nPixelsInDwordMax
 				Dim offsetOfWord As Integer = offsetOfRow + wordNum * 4
 				Dim dword As UInteger = BitConverter.ToUInt32(Data, offsetOfWord)
-				Dim shiftInWord As Integer = 32 - (pixelNumInWord + 1) * maskbpp
+				Dim shiftInWord As Integer = pixelNumInWord * maskbpp
 				Dim maskValue As Integer = CInt((dword >> shiftInWord) And CUInt(ncol))
 				Dim pixel = bmp.GetPixel(x, y)
 				bmp.SetPixel(x, y, Color.FromArgb(If(maskValue = 0, 0, 255), pixel.R, pixel.G, pixel.B))
@@ -518,7 +518,7 @@ Public Class RospriteDecoder
 				Dim byteNum As Integer = x \ 8
 				Dim pixelNumInByte As Integer = x Mod 8
 				Dim b As Byte = Data(offsetOfRow + byteNum)
-				Dim maskValue As Integer = (b >> (7 - pixelNumInByte)) And 1
+				Dim maskValue As Integer = (b >> pixelNumInByte) And 1
 				Dim pixel = bmp.GetPixel(x, y)
 				bmp.SetPixel(x, y, Color.FromArgb(If(maskValue = 0, 0, 255), pixel.R, pixel.G, pixel.B))
 			Next
