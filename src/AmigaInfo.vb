@@ -333,7 +333,8 @@ Module AmigaInfo
             Return Nothing
         End If
 
-        Return Encoding.ASCII.GetString(data, offset + 1, length)
+        ' ISO-8859-1 keeps every byte as the character of the same number, as NewIcons data needs.
+        Return Encoding.GetEncoding(28591).GetString(data, offset + 1, length)
 
     End Function
 
