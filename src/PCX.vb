@@ -9,7 +9,7 @@ Module PCX
         Dim Height As Integer = Bmp.Height
         ' Each encoded line is padded to an even byte count, as PCX requires; for example, width 5
         ' gives 6.
-        Dim Stride As Integer = (Width + 1) \ 2 * 2
+        Dim Stride As Integer = ((Width + 1) \ 2) * 2
 
         Dim Is8 As Boolean = False
         Dim Pal() As Color = Nothing
