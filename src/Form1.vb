@@ -122,20 +122,22 @@ Public Class Form1
         Dim image As Image = picImage.Image
         Using dialog As New CanvasSizeDialog(image.Width, image.Height)
             If dialog.ShowDialog(Me) <> DialogResult.OK Then Return
-            If dialog.CanvasWidth < 1 OrElse dialog.CanvasHeight < 1 Then
+            Dim canvas As Bitmap = ResizeCanvas(image, dialog.CanvasWidth, dialog.CanvasHeight, dialog.AnchorPosition, dialog.BackgroundColor)
+            If canvas Is Nothing Then
                 MessageBox.Show("Width and height must be whole numbers of at least 1.",
                                 "Canvas Size", MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                Return
+            Else
+                ShowImage(canvas)
             End If
-            ShowImage(ResizeCanvas(image, dialog.CanvasWidth, dialog.CanvasHeight, dialog.AnchorPosition, dialog.BackgroundColor))
         End Using
     End Sub
 
     ''' <summary>
     ''' Returns a new canvas filled with the background colour, with the image drawn on it unscaled
-    ''' at the anchor; whatever falls outside is cropped.
+    ''' at the anchor; whatever falls outside is cropped. A width or height below 1 gives Nothing.
     ''' </summary>
     Friend Shared Function ResizeCanvas(image As Image, width As Integer, height As Integer, anchor As CanvasAnchor, background As Color) As Bitmap
+        If width < 1 OrElse height < 1 Then Return Nothing
         ' CanvasAnchor lists a 3x3 grid row by row: the column is 0 (left), 1 (middle) or 2 (right),
         ' and the row likewise.
         Dim x As Integer = (width - image.Width) * (anchor Mod 3) \ 2
