@@ -53,7 +53,7 @@ Public Class AmigaIconTests
             Next
         End If
 
-        Dim path As String = IO.Path.GetTempFileName() & ".info"
+        Dim path As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString() & ".info")
         File.WriteAllBytes(path, bytes.ToArray())
         Return path
     End Function
