@@ -48,8 +48,6 @@ Public Class Form1
         mnuFile.DropDownItems.Add("&Open...", Nothing, AddressOf OpenClick)
         mnuSavePcx = New ToolStripMenuItem("&Save as PCX...", Nothing, AddressOf SavePcxClick) With {.Enabled = False}
         mnuFile.DropDownItems.Add(mnuSavePcx)
-        mnuFile.DropDownItems.Add(New ToolStripSeparator())
-        mnuFile.DropDownItems.Add("E&xit", Nothing, Sub() Me.Close())
         Dim mnuImage As New ToolStripMenuItem("&Image")
         mnuCanvasSize = New ToolStripMenuItem("&Canvas Size...", Nothing, AddressOf CanvasSizeClick) With {.Enabled = False}
         mnuImage.DropDownItems.Add(mnuCanvasSize)
