@@ -86,7 +86,7 @@ Module AmigaInfo
         If data Is Nothing OrElse offset < 0 OrElse offset + 4 > data.Length Then
             Throw New EndOfStreamException()
         End If
-        Return CUInt(CInt(data(offset)) << 24 Or CInt(data(offset + 1)) << 16 Or CInt(data(offset + 2)) << 8 Or data(offset + 3))
+        Return CUInt(data(offset)) << 24 Or CUInt(data(offset + 1)) << 16 Or CUInt(data(offset + 2)) << 8 Or data(offset + 3)
     End Function
 
     Private Function ReadS16BE(data As Byte(), offset As Integer) As Short
@@ -99,7 +99,7 @@ Module AmigaInfo
         If offset < 0 OrElse offset + 4 > data.Length Then
             Throw New EndOfStreamException()
         End If
-        Return CInt(CUInt(CInt(data(offset)) << 24 Or CInt(data(offset + 1)) << 16 Or CInt(data(offset + 2)) << 8 Or data(offset + 3)))
+        Return CInt(data(offset)) << 24 Or CInt(data(offset + 1)) << 16 Or CInt(data(offset + 2)) << 8 Or data(offset + 3)
     End Function
 
     ''' <summary>

@@ -8,16 +8,17 @@ Public Class AmigaIconTests
     End Sub
 
     ''' <summary>
-    ''' Writes a .info file with a 78-byte DiskObject, an optional 56-byte DrawerData block, one
-    ''' classic image of depth 2 and 16 x 1 pixels whose pixel x has colour x Mod 4, and tooltypes
-    ''' as a zero-ended table of file offsets to length-prefixed strings.
+    ''' Writes a .info file with a 78-byte DiskObject whose DefaultTool pointer is a memory address
+    ''' with the top bit set, as a running system saves it, an optional 56-byte DrawerData block,
+    ''' one classic image of depth 2 and 16 x 1 pixels whose pixel x has colour x Mod 4, and
+    ''' tooltypes as a zero-ended table of file offsets to length-prefixed strings.
     ''' </summary>
     Private Shared Function WriteIcon(drawerData As Boolean, toolTypes As Byte()()) As String
         Dim bytes As New List(Of Byte)
         WriteBE(bytes, &HE3100001L, 4)
         bytes.AddRange(New Byte(43) {})
         bytes.AddRange({3, 0})
-        WriteBE(bytes, 0, 4)
+        WriteBE(bytes, &H80C01234L, 4)
         Dim toolTypesPointer As Integer = bytes.Count
         WriteBE(bytes, 0, 12)
         WriteBE(bytes, If(drawerData, 1, 0), 4)
