@@ -473,8 +473,8 @@ Public Class RospriteDecoder
 				Dim R As Byte = Data(offsetOfPixel)
 				Dim G As Byte = Data(offsetOfPixel + 1)
 				Dim B As Byte = Data(offsetOfPixel + 2)
-				Dim ALPHA As Byte = Data(offsetOfPixel + 3)
-				bmp.SetPixel(x, y, Color.FromArgb(ALPHA, R, G, B))
+				'The top byte is reserved; transparency comes from the mask
+				bmp.SetPixel(x, y, Color.FromArgb(255, R, G, B))
 			Next
 		Next
 	End Sub

@@ -1,5 +1,5 @@
 Public Class SpriteTests
-    ' Mode word of a new-format sprite at 90 x 90 dpi with the given type (4 = 8 bpp, 5 = 16 bpp).
+    ' Mode word of a new-format sprite at 90 x 90 dpi with the given type (4 = 8 bpp, 5 = 16 bpp, 6 = 32 bpp).
     Private Shared Function NewMode(spriteType As Integer) As UInteger
         Return CUInt(spriteType << 27 Or 90 << 14 Or 90 << 1)
     End Function
@@ -69,7 +69,7 @@ Public Class SpriteTests
     End Sub
 
     <Fact>
-    Public Sub SixteenBitSpriteKeepsRedInTheLowBits()
+    Public Sub DirectColourSpritesKeepRedInTheLowBitsAndAreOpaque()
         ' Red in bits 0-4 (&H001F), blue in bits 10-14 (&H7C00).
         Dim path As String = WriteSprite(1, 31, NewMode(5), {}, {&H1F, 0, 0, &H7C}, {})
 
@@ -77,6 +77,10 @@ Public Class SpriteTests
 
         Assert.Equal(Color.Red.ToArgb(), image.GetPixel(0, 0).ToArgb())
         Assert.Equal(Color.Blue.ToArgb(), image.GetPixel(1, 0).ToArgb())
+
+        ' 32 bpp: red in the low byte, and a reserved top byte of 0 that is no alpha.
+        Dim path32 As String = WriteSprite(1, 31, NewMode(6), {}, {&H10, &H20, &H30, 0}, {})
+        Assert.Equal(Color.FromArgb(16, 32, 48).ToArgb(), New RospriteDecoder().DecodeFile(path32).GetPixel(0, 0).ToArgb())
     End Sub
 
     <Fact>
