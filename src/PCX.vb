@@ -173,6 +173,7 @@ Module PCX
                 End If
             End Using
         End Using
+        Bmp.Dispose()
     End Sub
 
     ''' <summary>
