@@ -126,6 +126,7 @@ Module AmigaInfo
 
             If Not (icon.NormalImage Is Nothing) Then
                 outputBitmap = icon.NormalImage
+                If Not (icon.SelectedImage Is Nothing) Then icon.SelectedImage.Dispose()
             ElseIf Not (icon.SelectedImage Is Nothing) Then
                 outputBitmap = icon.SelectedImage
             End If
@@ -551,6 +552,7 @@ Module AmigaInfo
                 Dim bitMask As Integer = 1 << (15 - bitInWord)
 
                 Dim colorIndex As Integer = 0
+                Dim pickedPlane As Integer = 0
 
                 For plane As Integer = 0 To img.Depth - 1
 
@@ -558,13 +560,14 @@ Module AmigaInfo
                         Continue For
                     End If
 
-                    ' Plane data is read at plane * PlaneSize from the image data, indexed by the
-                    ' plane number itself.
+                    ' Only picked planes are stored, one after another, so a plane's data is found by
+                    ' the number of picked planes before it.
                     Dim bitplaneDataOffset As Integer =
                         img.ImageDataOffset +
-                        plane * img.PlaneSize +
+                        pickedPlane * img.PlaneSize +
                         y * img.BytesPerRow +
                         wordIndex * 2
+                    pickedPlane += 1
 
                     ' Words past the end of the data are skipped, leaving that plane's bit clear.
                     If bitplaneDataOffset + 1 >= data.Length Then Continue For
