@@ -169,8 +169,8 @@ Public Class RospriteDecoder
 
 #Region "Main functions"
 	'Decode a sprite
-	Private Function DecodeSprite(pos1 As Integer, len As Integer) As Bitmap
-		Dim pos = pos1 + 4 'Skip sprite size word
+	Private Function DecodeSprite(spritePos As Integer, len As Integer) As Bitmap
+		Dim pos = spritePos + 4 'Skip sprite size word
 
 		'Read sprite header
 		'Offset  Size  Value                Meaning
@@ -186,7 +186,7 @@ Public Class RospriteDecoder
 		Array.Copy(Data, pos, nameBytes, 0, 12)
 		Dim name = Text.Encoding.ASCII.GetString(nameBytes).TrimEnd(vbNullChar)
 		pos += 12
-		Dim width As Integer = CInt(GetUInt32(pos)) + 1
+		Dim widthInWords As Integer = CInt(GetUInt32(pos)) + 1
 		pos += 4
 		Dim height As Integer = CInt(GetUInt32(pos)) + 1
 		pos += 4
@@ -207,14 +207,13 @@ Public Class RospriteDecoder
 		pos += 4
 		Dim maskOffset = GetUInt32(pos)
 		pos += 4
-		Dim spritePos As Integer = pos1
 		Dim imagePos As Integer = spritePos + CInt(imageOffset)
 		Dim maskPos As Integer = spritePos + CInt(maskOffset)
 
 		'Width of the image in bytes (as stored in the file)
-		Dim imageWidthWords As Integer = width * 4
-		Dim imageSize As Integer = imageWidthWords * height
-		If imagePos < 0 OrElse imagePos + imageSize > pos1 + len Then Return Nothing
+		Dim imageWidthBytes As Integer = widthInWords * 4
+		Dim imageSize As Integer = imageWidthBytes * height
+		If imagePos < 0 OrElse imagePos + imageSize > spritePos + len Then Return Nothing
 		'A mask is present if its offset lies after the image offset and inside the sprite
 		Dim hasMask = maskOffset > imageOffset AndAlso maskOffset < len
 		Dim maskValid = hasMask
@@ -254,7 +253,7 @@ Public Class RospriteDecoder
 			If Not found OrElse bpp = 0 Then Throw New Exception(String.Format("Screen mode {0} not supported", modeSelector))
 			If hasMask Then
 				maskType = 1
-				maskRowspan = 4 * width
+				maskRowspan = 4 * widthInWords
 				maskBpp = bpp
 			End If
 			If bpp > 8 AndAlso hasMask Then maskValid = False
@@ -293,13 +292,13 @@ Public Class RospriteDecoder
 		End If
 
 		'Number of bits in a row, stored in the file
-		Dim widthInPixels As Integer = width * 32
+		Dim widthInBits As Integer = widthInWords * 32
 		'Pixels in a row, as stored in the file
-		Dim widthInPixelsInFile As Integer = widthInPixels \ bpp
-		Dim xCrop1 As Integer = leftBit \ bpp
-		Dim xCrop2 As Integer = (32 - (rightBit + 1)) \ bpp
-		Dim cropWidth As Integer = widthInPixelsInFile - xCrop1 - xCrop2
-		Dim totalXCrop As Integer = widthInPixelsInFile - xCrop2 'crop1+width
+		Dim widthInPixelsInFile As Integer = widthInBits \ bpp
+		Dim xCropLeft As Integer = leftBit \ bpp
+		Dim xCropRight As Integer = (32 - (rightBit + 1)) \ bpp
+		Dim cropWidth As Integer = widthInPixelsInFile - xCropLeft - xCropRight
+		Dim decodeWidth As Integer = widthInPixelsInFile - xCropRight 'xCropLeft + cropWidth
 		If cropWidth < 1 OrElse height < 1 Then Return Nothing
 		If cropWidth > widthInPixelsInFile Then Return Nothing
 
@@ -308,23 +307,23 @@ Public Class RospriteDecoder
 
 		If hasMask Then
 			Dim maskSize As Long = CLng(maskRowspan) * height
-			If maskPos < 0 OrElse CLng(maskPos) + maskSize > CLng(pos1) + len Then maskValid = False
+			If maskPos < 0 OrElse CLng(maskPos) + maskSize > CLng(spritePos) + len Then maskValid = False
 		End If
 
 		'Decode palette
 		Dim pal(255) As Color
 		If bpp <= 8 Then
 			'Go over what seems to be the palette in the file (even if bpp<8)
-			Dim palIsGrayscale As Boolean = False
-			Dim grayscaleNcolors As Integer = 0
-			Dim palOff As Integer = pos1 + 44
+			Dim hasPalette As Boolean = False
+			Dim paletteNcolors As Integer = 0
+			Dim palOff As Integer = spritePos + 44
 			Dim nBytesAvailable = imagePos - palOff
 			If nBytesAvailable >= 8 AndAlso nBytesAvailable Mod 8 = 0 Then
-				palIsGrayscale = True
-				grayscaleNcolors = Math.Min(256, nBytesAvailable \ 8)
+				hasPalette = True
+				paletteNcolors = Math.Min(256, nBytesAvailable \ 8)
 			End If
 			For k As Integer = 0 To 256 - 1
-				If palIsGrayscale AndAlso k < grayscaleNcolors Then
+				If hasPalette AndAlso k < paletteNcolors Then
 					Dim c0 = GetRgb(palOff + 8 * k + 1)
 					Dim c1 = GetRgb(palOff + 8 * k + 4 + 1)
 					pal(k) = If(c0 = c1, c0, AverageColor(c0, c1))
@@ -341,16 +340,16 @@ Public Class RospriteDecoder
 		End If
 
 		'Initialize output bitmap
-		Dim bmp = New Bitmap(totalXCrop, height, Drawing.Imaging.PixelFormat.Format32bppArgb)
+		Dim bmp = New Bitmap(decodeWidth, height, Drawing.Imaging.PixelFormat.Format32bppArgb)
 
 		'Generate output bitmap bits
 		Select Case bpp
 			Case 1, 2, 4, 8 'Below 8 bpp, the pixels are NOT byte aligned in the data
-				DecodePaletted(imagePos, bpp, width, totalXCrop, height, pal, bmp)
+				DecodePaletted(imagePos, bpp, widthInWords, decodeWidth, height, pal, bmp)
 			Case 16
-				Decode16bpp(imagePos, width, totalXCrop, height, bmp)
+				Decode16bpp(imagePos, widthInWords, decodeWidth, height, bmp)
 			Case 32
-				Decode32bpp(imagePos, width, totalXCrop, height, bmp)
+				Decode32bpp(imagePos, widthInWords, decodeWidth, height, bmp)
 			Case Else
 				Throw New Exception("Unsupported bits-per-pixel.")
 		End Select
@@ -358,7 +357,7 @@ Public Class RospriteDecoder
 		'Decode and apply optional mask
 		If hasMask AndAlso maskValid Then
 			If maskBpp >= 1 AndAlso maskBpp <= 8 Then
-				Dim maskWidthInPixelsInFile = If(maskType = 1, totalXCrop, cropWidth)
+				Dim maskWidthInPixelsInFile = If(maskType = 1, decodeWidth, cropWidth)
 				Form1.lblInfo2.Text &= Environment.NewLine & "HasmMask: " & maskType.ToString
 				ApplyMask(maskPos, maskBpp, maskRowspan, maskWidthInPixelsInFile, height, maskType, bmp)
 			End If
@@ -366,13 +365,13 @@ Public Class RospriteDecoder
 
 		'Crop the pixels from the Left
 		'The transparency crop was not removed from the image data, it is a "crop to the left".
-		If totalXCrop = cropWidth AndAlso xCrop1 = 0 Then
+		If decodeWidth = cropWidth AndAlso xCropLeft = 0 Then
 			Return bmp 'No cropping to do
 		Else
 			Dim bm = New Bitmap(cropWidth, height, Drawing.Imaging.PixelFormat.Format32bppArgb)
 			Using g = Graphics.FromImage(bm)
 				Dim destRec = New Rectangle(0, 0, cropWidth, height)
-				Dim srcRect = New Rectangle(xCrop1, 0, cropWidth, height)
+				Dim srcRect = New Rectangle(xCropLeft, 0, cropWidth, height)
 				g.DrawImage(bmp, destRec, srcRect, GraphicsUnit.Pixel)
 			End Using
 			bmp.Dispose()
@@ -425,13 +424,13 @@ Public Class RospriteDecoder
 		Next
 	End Sub
 
-	Private Sub DecodePaletted2(offset As Integer, ByVal bpp As Integer, ByVal widthInWords As Integer, ByVal width1 As Integer, ByVal height As Integer, ByVal pal As Color(), ByVal bmp As Bitmap)
+	Private Sub DecodePaletted2(offset As Integer, ByVal bpp As Integer, ByVal widthInWords As Integer, ByVal width As Integer, ByVal height As Integer, ByVal pal As Color(), ByVal bmp As Bitmap)
 		Dim rowspan As Integer = 4 * widthInWords
 		Dim nPixelsInDwordMax As Integer = 32 \ bpp
 		Dim ncol As Integer = (1 << bpp) - 1
 		For y As Integer = 0 To height - 1
 			Dim offsetOfRow As Integer = offset + y * rowspan
-			For x As Integer = 0 To width1 - 1
+			For x As Integer = 0 To width - 1
 				Dim wordNum As Integer = x \ nPixelsInDwordMax
 				Dim pixelNumInWord As Integer = x Mod nPixelsInDwordMax
 				Dim offsetOfWord As Integer = offsetOfRow + wordNum * 4
@@ -444,11 +443,11 @@ Public Class RospriteDecoder
 	End Sub
 
 	'Decode 16 bits-per-pixel bitmap
-	Private Sub Decode16bpp(offset As Integer, ByVal widthInWords As Integer, ByVal width1 As Integer, ByVal height As Integer, ByVal bmp As Bitmap)
+	Private Sub Decode16bpp(offset As Integer, ByVal widthInWords As Integer, ByVal width As Integer, ByVal height As Integer, ByVal bmp As Bitmap)
 		Dim rowspan As Integer = 4 * widthInWords
 		For y As Integer = 0 To height - 1
 			Dim offsetOfRow As Integer = offset + y * rowspan
-			For x As Integer = 0 To width1 - 1
+			For x As Integer = 0 To width - 1
 				Dim offsetOfPixel As Integer = offsetOfRow + x * 2
 				Dim pix16 As UInt16 = GetUInt16(offsetOfPixel)
 				bmp.SetPixel(x, y, Bgr555ToRgb(pix16))
@@ -464,11 +463,11 @@ Public Class RospriteDecoder
 	End Function
 
 	'Decode 32 bits-per-pixel bitmap
-	Private Sub Decode32bpp(offset As Integer, ByVal widthInWords As Integer, ByVal width1 As Integer, ByVal height As Integer, ByVal bmp As Bitmap)
+	Private Sub Decode32bpp(offset As Integer, ByVal widthInWords As Integer, ByVal width As Integer, ByVal height As Integer, ByVal bmp As Bitmap)
 		Dim rowspan As Integer = 4 * widthInWords
 		For y As Integer = 0 To height - 1
 			Dim offsetOfRow As Integer = offset + y * rowspan
-			For x As Integer = 0 To width1 - 1
+			For x As Integer = 0 To width - 1
 				Dim offsetOfPixel As Integer = offsetOfRow + x * 4
 				Dim R As Byte = Data(offsetOfPixel)
 				Dim G As Byte = Data(offsetOfPixel + 1)
