@@ -382,11 +382,8 @@ Public Class RospriteDecoder
 	'Decode color of bitmap at palette with color depth 1,2,4,8 bits per pixel
 	Private Sub DecodePaletted(imageOffset As Integer, ByVal bpp As Integer, ByVal widthInWords As Integer, ByVal width As Integer, ByVal height As Integer, ByVal palette As Color(), ByVal bmp As Bitmap)
 		Dim rowspan As Integer = widthInWords * 4
-		Dim nPixelsInDwordMax As Integer = 8 \ bpp
-		Dim ncol As Integer = (1 << bpp) - 1
 		For y As Integer = 0 To height - 1
-			Dim row As Integer = y
-			Dim offsetOfRow As Integer = imageOffset + row * rowspan
+			Dim offsetOfRow As Integer = imageOffset + y * rowspan
 			Dim xInFile = 0
 			For x As Integer = 0 To rowspan - 1
 				Dim s0 As Byte = Data(offsetOfRow + x)
