@@ -25,14 +25,14 @@ Module PCX
 
             ReDim Indexed(Width - 1, Height - 1)
             Dim bd = Bmp.LockBits(New Rectangle(0, 0, Width, Height), ImageLockMode.ReadOnly, PixelFormat.Format8bppIndexed)
-            ' The buffer keeps each row's padding, so a pixel sits at y * Total + x, not y * Width
-            ' + x.
-            Dim Total = Math.Abs(bd.Stride)
-            Dim buf(Total * Height - 1) As Byte
+            ' The buffer keeps each row's padding, so a pixel sits at y * BufferStride + x, not
+            ' y * Width + x.
+            Dim BufferStride = Math.Abs(bd.Stride)
+            Dim buf(BufferStride * Height - 1) As Byte
             Marshal.Copy(bd.Scan0, buf, 0, buf.Length)
             For y As Integer = 0 To Height - 1
                 For x As Integer = 0 To Width - 1
-                    Indexed(x, y) = buf(y * Total + x)
+                    Indexed(x, y) = buf(y * BufferStride + x)
                 Next
             Next
             Bmp.UnlockBits(bd)
